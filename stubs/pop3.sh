@@ -3,7 +3,7 @@
 # with a self-signed certificate for localhost that Mono is made to trust. Run as root.
 # User mailtodb, password mailtodb (as in src/MailtoDB.INI); deliver a mail by writing it into $DIR/Maildir/new/.
 set -e
-DIR=${1:-/tmp/mailtodb-pop3}
+DIR=/tmp/mailtodb-pop3
 mkdir -p "$DIR/Maildir/new" "$DIR/Maildir/cur" "$DIR/Maildir/tmp"
 chown -R mail:mail "$DIR/Maildir"
 if [ ! -f "$DIR/cert.pem" ]; then
