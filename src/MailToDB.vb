@@ -50,9 +50,15 @@ Public Class MailToDB
         End Sub
 
         Public Shared Sub PopToDB(ByVal o As Object)
-            ConDB()
-            PopGet()
-            Con2.Close()
+            Try
+                ConDB()
+                PopGet()
+            Catch ex As Exception
+                Console.WriteLine(ex.Message)
+            Finally
+                Con1.Close()
+                Con2.Close()
+            End Try
             Console.WriteLine()
             Console.WriteLine("Enterキーでプログラム終了")
         End Sub
@@ -116,181 +122,197 @@ Public Class MailToDB
                     Exit Sub
                 End If
 
-                For mailNo As Integer = 1 To numMails
-                    client.Send("RETR " + mailNo.ToString() + vbCrLf)
-                    response = client.Receive(True)
-                    If Not response.StartsWith("+OK") Then
-                        Throw New ApplicationException("unexpected or error response (RETR)")
-                    End If
+                Try
+                    For mailNo As Integer = 1 To numMails
+                        client.Send("RETR " + mailNo.ToString() + vbCrLf)
+                        response = client.Receive(True)
+                        If Not response.StartsWith("+OK") Then
+                            Throw New ApplicationException("unexpected or error response (RETR)")
+                        End If
 
-                    Dim retrMail As Mail = New Mail(response)
+                        Dim retrMail As Mail = New Mail(response)
 
-                    'Subjectからコード取得
+                        'Subjectからコード取得
 
-                    Dim strDate As String
-                    Dim dtDate As Date
-                    Dim strWorkTime As String
-                    Dim dtWorkTime As Date
+                        Dim strDate As String
+                        Dim dtDate As Date
+                        Dim strWorkTime As String
+                        Dim dtWorkTime As Date
 
-                    Dim Fromstr As String
-                    Dim StfCode As Long
+                        Dim Fromstr As String
+                        Dim StfCode As Long
 
-                    Dim fastName As String
+                        Dim fastName As String
 
-                    Dim Subject As String
-                    Dim StmPCode As String
-                    Dim bodyReader As StringReader
-                    Dim ServiceCode As Long
+                        Dim Subject As String
+                        Dim StmPCode As String
+                        Dim bodyReader As StringReader
+                        Dim ServiceCode As Long
 
-                    Dim Contents As String
+                        Dim Contents As String
 
-                    'Date
-                    strDate = MailHeader.Decode(retrMail.Header("Date")(0))
-                    dtDate = GetDate(strDate)
-                    strWorkTime = GetTime(strDate)
-                    strWorkTime = RoundTime(strWorkTime, rdTime)
-                    dtWorkTime = Format(strWorkTime)
+                        'Date
+                        strDate = MailHeader.Decode(retrMail.Header("Date")(0))
+                        dtDate = GetDate(strDate)
+                        strWorkTime = GetTime(strDate)
+                        strWorkTime = RoundTime(strWorkTime, rdTime)
+                        If strWorkTime.StartsWith("24:") Then strWorkTime = "0:0" : dtDate = dtDate.AddDays(1)
+                        dtWorkTime = Format(strWorkTime)
 
-                    'From ->Staffcode
-                    Fromstr = MailHeader.Decode(retrMail.Header("From")(0))
-                    Fromstr = Fromstr.Replace("From: ", "")
+                        'From ->Staffcode
+                        Fromstr = MailHeader.Decode(retrMail.Header("From")(0))
+                        Fromstr = Fromstr.Replace("From: ", "")
+                        If InStr(Fromstr, "<") > 0 Then Fromstr = Split(Split(Fromstr, "<")(1), ">")(0)
 
-                    'Subject->CustomerID
-                    Subject = MailHeader.Decode(retrMail.Header("Subject")(0))
-                    Subject = Subject.Replace("Subject: ", "")
-                    StmPCode = Subject
+                        'Subject->CustomerID
+                        Subject = MailHeader.Decode(retrMail.Header("Subject")(0))
+                        Subject = Subject.Replace("Subject: ", "")
+                        StmPCode = Subject
 
-                    'Body->ServiceCode
-                    Dim buff As Byte() = Encoding.ASCII.GetBytes(retrMail.Body.Text)
-                    Dim unicodeBuffer As String = Encoding.GetEncoding("iso-2022-jp").GetString(buff)
-                    bodyReader = New StringReader(unicodeBuffer)
-                    ServiceCode = CLng(bodyReader.ReadLine())
+                        'Body->ServiceCode
+                        Dim buff As Byte() = Encoding.ASCII.GetBytes(retrMail.Body.Text)
+                        Dim unicodeBuffer As String = Encoding.GetEncoding("iso-2022-jp").GetString(buff)
+                        bodyReader = New StringReader(unicodeBuffer)
+                        ServiceCode = CLng(bodyReader.ReadLine())
 
-                    Con1.Open()
+                        Con1.Open()
 
-                    Dim Query As String
+                        Dim Query As String
 
-                    Query = "SELECT StaffCode FROM Staff WHERE Email = ?"
+                        Query = "SELECT StaffCode FROM Staff WHERE Email = ?"
 
-                    Cmd1.Connection = Con1
-                    Cmd1.CommandText = Query
-                    Cmd1.Parameters.Clear()
-                    Cmd1.Parameters.AddWithValue("Email", Fromstr)
-                    StfCode = CLng(Cmd1.ExecuteScalar())
+                        Cmd1.Connection = Con1
+                        Cmd1.CommandText = Query
+                        Cmd1.Parameters.Clear()
+                        Cmd1.Parameters.AddWithValue("Email", Fromstr)
+                        'スタッフ以外からのメールは記録せず残す
+                        If Cmd1.ExecuteScalar() Is Nothing Then
+                            Con1.Close()
+                            Continue For
+                        End If
+                        StfCode = CLng(Cmd1.ExecuteScalar())
 
-                    Query = "SELECT LastName & ' ' & FirstName AS Name FROM Customer WHERE CustomID = ?"
-                    Cmd1.CommandText = Query
-                    Cmd1.Parameters.Clear()
-                    Cmd1.Parameters.AddWithValue("CustomID", StmPCode)
-                    fastName = CStr(Cmd1.ExecuteScalar())
+                        Query = "SELECT LastName & ' ' & FirstName AS Name FROM Customer WHERE CustomID = ?"
+                        Cmd1.CommandText = Query
+                        Cmd1.Parameters.Clear()
+                        Cmd1.Parameters.AddWithValue("CustomID", StmPCode)
+                        fastName = CStr(Cmd1.ExecuteScalar())
 
-                    Con1.Close()
+                        Con1.Close()
 
-                    Query = "SELECT Contents FROM ServiceCode WHERE Code = " & ServiceCode
-                    Cmd2.CommandText = Query
-                    Contents = CStr(Cmd2.ExecuteScalar())
-
-
-                    'スタッフコードの確認
-                    Dim sqlQuery As String
-                    Dim reader1 As OleDbDataReader = Nothing
+                        Query = "SELECT Contents FROM ServiceCode WHERE Code = " & ServiceCode
+                        Cmd2.CommandText = Query
+                        Contents = CStr(Cmd2.ExecuteScalar())
 
 
-                    Dim dtLast As Date
-                    Dim dtstartT As Date
-                    Dim dtEndT As Date
-                    Dim lngCode As Long
-                    Dim bytSpan As Byte
-                    Dim bytSSpan As Byte
+                        'スタッフコードの確認
+                        Dim sqlQuery As String
+                        Dim reader1 As OleDbDataReader = Nothing
 
-                    '開始/終了
 
-                    sqlQuery = "INSERT INTO WorkRecord (WorkDate, StartTime, CustomerID, CustomerName, ServiceCode, ServiceName, StaffCode) " & _
-                    "VALUES (#" & dtDate & "#, #" & dtWorkTime & "#, ?, ?, ?, ?, ?)"
-                    Dim insCmd As New OleDbCommand(sqlQuery, Con2)
-                    insCmd.Parameters.AddWithValue("CustomerID", StmPCode)
-                    insCmd.Parameters.AddWithValue("CustomerName", If(fastName, ""))
-                    insCmd.Parameters.Add("ServiceCode", OleDbType.Integer).Value = ServiceCode
-                    insCmd.Parameters.AddWithValue("ServiceName", If(Contents, ""))
-                    insCmd.Parameters.Add("StaffCode", OleDbType.Integer).Value = StfCode
+                        Dim dtLast As Date
+                        Dim dtstartT As Date
+                        Dim dtEndT As Date
+                        Dim lngCode As Long
+                        Dim bytSpan As Integer
+                        Dim bytSSpan As Integer
 
-                    'If stfcode exists
-                    Cmd2.CommandText = "SELECT MAX(ID) FROM WorkRecord WHERE StaffCode = " & StfCode
+                        '開始/終了
 
-                    If IsDBNull(Cmd2.ExecuteScalar) Then
+                        sqlQuery = "INSERT INTO WorkRecord (WorkDate, StartTime, CustomerID, CustomerName, ServiceCode, ServiceName, StaffCode) " & _
+                        "VALUES (#" & dtDate & "#, #" & dtWorkTime & "#, ?, ?, ?, ?, ?)"
+                        Dim insCmd As New OleDbCommand(sqlQuery, Con2)
+                        insCmd.Parameters.AddWithValue("CustomerID", StmPCode)
+                        insCmd.Parameters.AddWithValue("CustomerName", If(fastName, ""))
+                        insCmd.Parameters.Add("ServiceCode", OleDbType.Integer).Value = ServiceCode
+                        insCmd.Parameters.AddWithValue("ServiceName", If(Contents, ""))
+                        insCmd.Parameters.Add("StaffCode", OleDbType.Integer).Value = StfCode
 
-                        insCmd.ExecuteNonQuery()
-                    Else
-                        '前回記録取り出し
-                        Dim lastID As Long = CLng(Cmd2.ExecuteScalar())
-                        Cmd2.CommandText = "SELECT WorkDate, CustomerID, StartTime, EndTime, ServiceCode FROM WorkRecord WHERE StaffCode = " & StfCode & " and ID = " & lastID
-                        reader1 = Cmd2.ExecuteReader(CommandBehavior.SingleRow)
-                        Dim strCID As String = ""
-                        Dim isRecorded As Integer = 1
+                        'If stfcode exists
+                        Cmd2.CommandText = "SELECT MAX(ID) FROM WorkRecord WHERE StaffCode = " & StfCode
 
-                        Do While reader1.Read
-                            dtLast = reader1.Item("WorkDate")
-                            strCID = reader1.Item("CustomerID")
-                            dtstartT = reader1.Item("StartTime")
-                            If IsDBNull(reader1.Item("EndTime")) Then
-                                isRecorded = 0
+                        If IsDBNull(Cmd2.ExecuteScalar) Then
+
+                            insCmd.ExecuteNonQuery()
+                        Else
+                            '前回記録取り出し
+                            Dim lastID As Long = CLng(Cmd2.ExecuteScalar())
+                            Cmd2.CommandText = "SELECT WorkDate, CustomerID, StartTime, EndTime, ServiceCode FROM WorkRecord WHERE StaffCode = " & StfCode & " and ID = " & lastID
+                            reader1 = Cmd2.ExecuteReader(CommandBehavior.SingleRow)
+                            Dim strCID As String = ""
+                            Dim isRecorded As Integer = 1
+
+                            Do While reader1.Read
+                                dtLast = reader1.Item("WorkDate")
+                                strCID = reader1.Item("CustomerID")
+                                dtstartT = reader1.Item("StartTime")
+                                If IsDBNull(reader1.Item("EndTime")) Then
+                                    isRecorded = 0
+                                Else
+                                    dtEndT = reader1.Item("EndTime")
+                                End If
+                                lngCode = reader1.Item("ServiceCode")
+                            Loop
+                            reader1.Close()
+
+
+                            'CIDが一致して終了時間未記録なら　終了時間と作業時間記録
+                            If StmPCode = strCID And isRecorded = 0 Then
+                                bytSpan = GetSpan(dtstartT, dtWorkTime)
+                                If ServiceCode = lngCode Then
+                                    'CID一致
+                                    'Updateのみ
+                                    Cmd2.CommandText = "UPDATE WorkRecord SET EndTime = #" & dtWorkTime & "#, WorkTime = " & bytSpan & " WHERE ID = " & lastID
+
+                                    Cmd2.ExecuteNonQuery()
+
+                                Else
+                                    'CID不一致
+                                    '前回までの作業を終了記録して今回の入室記録
+                                    Cmd2.CommandText = "UPDATE WorkRecord SET EndTime = #" & dtWorkTime & "#, WorkTime = " & bytSpan & " WHERE ID = " & lastID
+                                    Cmd2.ExecuteNonQuery()
+                                    insCmd.ExecuteNonQuery()
+                                End If
                             Else
-                                dtEndT = reader1.Item("EndTime")
-                            End If
-                            lngCode = reader1.Item("ServiceCode")
-                        Loop
-                        reader1.Close()
-
-
-                        'CIDが一致して終了時間未記録なら　終了時間と作業時間記録
-                        If StmPCode = strCID And isRecorded = 0 Then
-                            bytSpan = GetSpan(dtstartT, dtWorkTime)
-                            If ServiceCode = lngCode Then
-                                'CID一致
-                                'Updateのみ
-                                Cmd2.CommandText = "UPDATE WorkRecord SET EndTime = #" & dtWorkTime & "#, WorkTime = " & bytSpan & " WHERE ID = " & lastID
-
-                                Cmd2.ExecuteNonQuery()
-
-                            Else
-                                'CID不一致
-                                '前回までの作業を終了記録して今回の入室記録
-                                Cmd2.CommandText = "UPDATE WorkRecord SET EndTime = #" & dtWorkTime & "#, WorkTime = " & bytSpan & " WHERE ID = " & lastID
-                                Cmd2.ExecuteNonQuery()
+                                '終了未記録なら今回の時刻で終了記録
+                                If isRecorded = 0 Then
+                                    dtEndT = dtWorkTime
+                                    Cmd2.CommandText = "UPDATE WorkRecord SET EndTime = #" & dtWorkTime & "#, WorkTime = " & GetSpan(dtstartT, dtWorkTime) & " WHERE ID = " & lastID
+                                    Cmd2.ExecuteNonQuery()
+                                End If
+                                '最終行が同日なら、前回終了から今回開始までを移動として記録
+                                If dtDate = dtLast Then
+                                    bytSSpan = GetSpan(dtEndT, dtWorkTime)
+                                    Query = "INSERT INTO WorkRecord (WorkDate, StartTime, EndTime, ServiceCode, ServiceName, StaffCode, WorkTime) " & _
+                                    "VALUES (#" & dtDate & "#, #" & dtEndT & "#, #" & dtWorkTime & "#, " & 1 & ", '移動'," & StfCode & "," & bytSSpan & ")"
+                                    Cmd2.CommandText = Query
+                                    Cmd2.ExecuteNonQuery()
+                                End If
+                                '開始入力
                                 insCmd.ExecuteNonQuery()
                             End If
-                        Else
-                            '最終行が同日なら、前回終了から今回開始までを移動として記録
-                            If dtDate = dtLast Then
-                                bytSSpan = GetSpan(dtEndT, dtWorkTime)
-                                Query = "INSERT INTO WorkRecord (WorkDate, StartTime, EndTime, ServiceCode, ServiceName, StaffCode, WorkTime) " & _
-                                "VALUES (#" & dtDate & "#, #" & dtEndT & "#, #" & dtWorkTime & "#, " & 1 & ", '移動'," & StfCode & "," & bytSSpan & ")"
-                                Cmd2.CommandText = Query
-                                Cmd2.ExecuteNonQuery()
-                            End If
-                            '開始入力
-                            insCmd.ExecuteNonQuery()
                         End If
-                    End If
 
-                    If deleteAfterRetrieve Then
-                        client.Send("DELE " & mailNo.ToString() & vbCrLf)
-                        response = client.Receive(False)
-                        If Not response.StartsWith("+OK") Then
-                            Throw New ApplicationException("unexpected or error response (DELE)")
+                        If deleteAfterRetrieve Then
+                            client.Send("DELE " & mailNo.ToString() & vbCrLf)
+                            response = client.Receive(False)
+                            If Not response.StartsWith("+OK") Then
+                                Throw New ApplicationException("unexpected or error response (DELE)")
+                            End If
                         End If
-                    End If
-                Next
-                client.Send("QUIT" & vbCrLf)
-                client.Receive(False)
+                    Next
+                Finally
+                    client.Send("QUIT" & vbCrLf)
+                    client.Receive(False)
+                End Try
             End Using
         End Sub
 
-        Private Shared Function GetSpan(ByVal StartT As String, ByVal EndT As String) As Byte
-            Dim sHStart As Byte = CByte(Left(StartT, 2))
-            Dim sHEnd As Byte = CByte(Left(EndT, 2))
-            Dim sMStart As Byte = CByte(Mid(StartT, 4, 2))
-            Dim sMEnd As Byte = CByte(Mid(EndT, 4, 2))
+        Private Shared Function GetSpan(ByVal StartT As Date, ByVal EndT As Date) As Integer
+            Dim sHStart As Byte = StartT.Hour
+            Dim sHEnd As Byte = EndT.Hour
+            Dim sMStart As Byte = StartT.Minute
+            Dim sMEnd As Byte = EndT.Minute
             If sHStart > sHEnd Then sHEnd += 24
             If sMStart > sMEnd Then
                 sHEnd -= 1
@@ -298,7 +320,7 @@ Public Class MailToDB
             End If
             Dim sH As Integer = CByte(sHEnd - sHStart)
             Dim sM As Integer = CByte(sMEnd - sMStart)
-            GetSpan = CByte(sH * 60 + sM)
+            GetSpan = sH * 60 + sM
             Return GetSpan
         End Function
 
@@ -313,9 +335,9 @@ Public Class MailToDB
 
             Dim arr As String()
             arr = Split(strdate, " ")
-            dt = Format(arr(2) & "-" & arr(3) & "-" & arr(4), "")
-            t = CInt(9 - CInt(arr(6)) / 100)
-            strdate = CStr(dt.AddHours(t / 24))
+            dt = Format(arr(2) & "-" & arr(3) & "-" & arr(4) & " " & arr(5), "")
+            t = 540 - (CInt(arr(6)) \ 100) * 60 - CInt(arr(6)) Mod 100
+            strdate = CStr(dt.AddMinutes(t).Date)
 
             Return CDate(strdate)
         End Function
@@ -330,8 +352,8 @@ Public Class MailToDB
 
             Dim arr As String()
             arr = Split(strdate, " ")
-            s = arr(5)
-            s = Left(s, 5)
+            s = arr(2) & "-" & arr(3) & "-" & arr(4) & " " & arr(5)
+            s = Format(CDate(s).AddMinutes(540 - (CInt(arr(6)) \ 100) * 60 - CInt(arr(6)) Mod 100), "HH:mm")
 
             GetTime = s
             Return GetTime
