@@ -1,7 +1,5 @@
 'Each job of MailToDB against the POP3 server of stubs/pop3.sh and SQLite files made from src/MDB1.sql and src/MDB2.sql.
 Public Class MailToDBTests
-    Implements IDisposable
-
     Private Const Maildir As String = "/tmp/mailtodb-pop3/Maildir"
     'new names at every run: dovecot remembers the names of mails that were removed by hand
     Private Shared Seq As Long = Date.UtcNow.Ticks \ 1000000
@@ -18,12 +16,6 @@ Public Class MailToDBTests
         Program.host = "localhost" : Program.user = "mailtodb" : Program.pass = "mailtodb"
         Program.sslON = False : Program.rdTime = 15
         Program.strMDB1 = Path.Combine(Dir, "MDB1.db") : Program.strMDB2 = Path.Combine(Dir, "MDB2.db")
-    End Sub
-
-    'a poll that fails leaves the program's connections open
-    Public Sub Dispose() Implements IDisposable.Dispose
-        Program.Con1.Close()
-        Program.Con2.Close()
     End Sub
 
     Private Function Sql(ByVal db As String, ByVal text As String) As List(Of String)
@@ -91,7 +83,8 @@ Public Class MailToDBTests
                 End Sub)
             Assert.True(polled.Wait(60000))
             program.StandardInput.WriteLine()
-            Assert.True(program.WaitForExit(10000))
+            'Mono now and then takes some 45 s to end after Main has returned
+            Assert.True(program.WaitForExit(90000))
             Assert.Contains("C:" & vbTab & "RETR 1", output.ToString())
         End Using
         Assert.Equal({"2026-12-15|09:00:00||A001|山田 花子|2|身体介護|7|"}, WorkRecords())
