@@ -142,10 +142,10 @@ Public Class MailToDB
                         Dim Fromstr As String
                         Dim StfCode As Long
 
-                        Dim fastName As String
+                        Dim CustomerName As String
 
                         Dim Subject As String
-                        Dim StmPCode As String
+                        Dim CustomerID As String
                         Dim bodyReader As StringReader
                         Dim ServiceCode As Long
 
@@ -167,7 +167,7 @@ Public Class MailToDB
                         'Subject->CustomerID
                         Subject = MailHeader.Decode(retrMail.Header("Subject")(0))
                         Subject = Subject.Replace("Subject: ", "")
-                        StmPCode = Subject
+                        CustomerID = Subject
 
                         'Body->ServiceCode
                         Dim buff As Byte() = Encoding.ASCII.GetBytes(retrMail.Body.Text)
@@ -195,8 +195,8 @@ Public Class MailToDB
                         Query = "SELECT LastName & ' ' & FirstName AS Name FROM Customer WHERE CustomID = ?"
                         Cmd1.CommandText = Query
                         Cmd1.Parameters.Clear()
-                        Cmd1.Parameters.AddWithValue("CustomID", StmPCode)
-                        fastName = CStr(Cmd1.ExecuteScalar())
+                        Cmd1.Parameters.AddWithValue("CustomID", CustomerID)
+                        CustomerName = CStr(Cmd1.ExecuteScalar())
 
                         Con1.Close()
 
@@ -214,16 +214,16 @@ Public Class MailToDB
                         Dim dtstartT As Date
                         Dim dtEndT As Date
                         Dim lngCode As Long
-                        Dim bytSpan As Integer
-                        Dim bytSSpan As Integer
+                        Dim intSpan As Integer
+                        Dim intSSpan As Integer
 
                         '開始/終了
 
                         sqlQuery = "INSERT INTO WorkRecord (WorkDate, StartTime, CustomerID, CustomerName, ServiceCode, ServiceName, StaffCode) " & _
                         "VALUES (#" & dtDate & "#, #" & dtWorkTime & "#, ?, ?, ?, ?, ?)"
                         Dim insCmd As New OleDbCommand(sqlQuery, Con2)
-                        insCmd.Parameters.AddWithValue("CustomerID", StmPCode)
-                        insCmd.Parameters.AddWithValue("CustomerName", If(fastName, ""))
+                        insCmd.Parameters.AddWithValue("CustomerID", CustomerID)
+                        insCmd.Parameters.AddWithValue("CustomerName", If(CustomerName, ""))
                         insCmd.Parameters.Add("ServiceCode", OleDbType.Integer).Value = ServiceCode
                         insCmd.Parameters.AddWithValue("ServiceName", If(Contents, ""))
                         insCmd.Parameters.Add("StaffCode", OleDbType.Integer).Value = StfCode
@@ -257,19 +257,19 @@ Public Class MailToDB
 
 
                             'CIDが一致して終了時間未記録なら　終了時間と作業時間記録
-                            If StmPCode = strCID And isRecorded = 0 Then
-                                bytSpan = GetSpan(dtstartT, dtWorkTime)
+                            If CustomerID = strCID And isRecorded = 0 Then
+                                intSpan = GetSpan(dtstartT, dtWorkTime)
                                 If ServiceCode = lngCode Then
                                     'CID一致
                                     'Updateのみ
-                                    Cmd2.CommandText = "UPDATE WorkRecord SET EndTime = #" & dtWorkTime & "#, WorkTime = " & bytSpan & " WHERE ID = " & lastID
+                                    Cmd2.CommandText = "UPDATE WorkRecord SET EndTime = #" & dtWorkTime & "#, WorkTime = " & intSpan & " WHERE ID = " & lastID
 
                                     Cmd2.ExecuteNonQuery()
 
                                 Else
                                     'CID不一致
                                     '前回までの作業を終了記録して今回の入室記録
-                                    Cmd2.CommandText = "UPDATE WorkRecord SET EndTime = #" & dtWorkTime & "#, WorkTime = " & bytSpan & " WHERE ID = " & lastID
+                                    Cmd2.CommandText = "UPDATE WorkRecord SET EndTime = #" & dtWorkTime & "#, WorkTime = " & intSpan & " WHERE ID = " & lastID
                                     Cmd2.ExecuteNonQuery()
                                     insCmd.ExecuteNonQuery()
                                 End If
@@ -282,9 +282,9 @@ Public Class MailToDB
                                 End If
                                 '最終行が同日なら、前回終了から今回開始までを移動として記録
                                 If dtDate = dtLast Then
-                                    bytSSpan = GetSpan(dtEndT, dtWorkTime)
+                                    intSSpan = GetSpan(dtEndT, dtWorkTime)
                                     Query = "INSERT INTO WorkRecord (WorkDate, StartTime, EndTime, ServiceCode, ServiceName, StaffCode, WorkTime) " & _
-                                    "VALUES (#" & dtDate & "#, #" & dtEndT & "#, #" & dtWorkTime & "#, " & 1 & ", '移動'," & StfCode & "," & bytSSpan & ")"
+                                    "VALUES (#" & dtDate & "#, #" & dtEndT & "#, #" & dtWorkTime & "#, " & 1 & ", '移動'," & StfCode & "," & intSSpan & ")"
                                     Cmd2.CommandText = Query
                                     Cmd2.ExecuteNonQuery()
                                 End If
