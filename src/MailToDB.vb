@@ -144,7 +144,6 @@ Public Class MailToDB
 
                         Dim CustomerName As String
 
-                        Dim Subject As String
                         Dim CustomerID As String
                         Dim bodyReader As StringReader
                         Dim ServiceCode As Long
@@ -157,7 +156,7 @@ Public Class MailToDB
                         strWorkTime = GetTime(strDate)
                         strWorkTime = RoundTime(strWorkTime, rdTime)
                         If strWorkTime.StartsWith("24:") Then strWorkTime = "0:0" : dtDate = dtDate.AddDays(1)
-                        dtWorkTime = Format(strWorkTime)
+                        dtWorkTime = CDate(strWorkTime)
 
                         'From ->Staffcode
                         Fromstr = MailHeader.Decode(retrMail.Header("From")(0))
@@ -165,9 +164,8 @@ Public Class MailToDB
                         If InStr(Fromstr, "<") > 0 Then Fromstr = Split(Split(Fromstr, "<")(1), ">")(0)
 
                         'Subject->CustomerID
-                        Subject = MailHeader.Decode(retrMail.Header("Subject")(0))
-                        Subject = Subject.Replace("Subject: ", "")
-                        CustomerID = Subject
+                        CustomerID = MailHeader.Decode(retrMail.Header("Subject")(0))
+                        CustomerID = CustomerID.Replace("Subject: ", "")
 
                         'Body->ServiceCode
                         Dim buff As Byte() = Encoding.ASCII.GetBytes(retrMail.Body.Text)
@@ -284,7 +282,7 @@ Public Class MailToDB
                                 If dtDate = dtLast Then
                                     intSSpan = GetSpan(dtEndT, dtWorkTime)
                                     Query = "INSERT INTO WorkRecord (WorkDate, StartTime, EndTime, ServiceCode, ServiceName, StaffCode, WorkTime) " & _
-                                    "VALUES (#" & dtDate & "#, #" & dtEndT & "#, #" & dtWorkTime & "#, " & 1 & ", '移動'," & StfCode & "," & intSSpan & ")"
+                                    "VALUES (#" & dtDate & "#, #" & dtEndT & "#, #" & dtWorkTime & "#, 1, '移動'," & StfCode & "," & intSSpan & ")"
                                     Cmd2.CommandText = Query
                                     Cmd2.ExecuteNonQuery()
                                 End If
@@ -318,10 +316,9 @@ Public Class MailToDB
                 sHEnd -= 1
                 sMEnd += 60
             End If
-            Dim sH As Integer = CByte(sHEnd - sHStart)
-            Dim sM As Integer = CByte(sMEnd - sMStart)
-            GetSpan = sH * 60 + sM
-            Return GetSpan
+            Dim sH As Integer = sHEnd - sHStart
+            Dim sM As Integer = sMEnd - sMStart
+            Return sH * 60 + sM
         End Function
 
         Private Shared Function GetDate(ByVal strdate As String) As Date
@@ -335,11 +332,10 @@ Public Class MailToDB
 
             Dim arr As String()
             arr = Split(strdate, " ")
-            dt = Format(arr(2) & "-" & arr(3) & "-" & arr(4) & " " & arr(5), "")
+            dt = CDate(arr(2) & "-" & arr(3) & "-" & arr(4) & " " & arr(5))
             t = 540 - (CInt(arr(6)) \ 100) * 60 - CInt(arr(6)) Mod 100
-            strdate = CStr(dt.AddMinutes(t).Date)
 
-            Return CDate(strdate)
+            Return dt.AddMinutes(t).Date
         End Function
 
         Private Shared Function GetTime(ByVal strdate As String) As String
@@ -355,8 +351,7 @@ Public Class MailToDB
             s = arr(2) & "-" & arr(3) & "-" & arr(4) & " " & arr(5)
             s = Format(CDate(s).AddMinutes(540 - (CInt(arr(6)) \ 100) * 60 - CInt(arr(6)) Mod 100), "HH:mm")
 
-            GetTime = s
-            Return GetTime
+            Return s
         End Function
 
         Private Shared Function RoundTime(ByVal MailTime As String, ByVal rdTime As Byte) As String
