@@ -161,7 +161,8 @@ Public Class MailToDBTests
 
     <Fact>
     Public Sub ErrorsEndOnlyThatPoll()
-        Poll()
+        'an empty mailbox: logged in and out, nothing printed as an error
+        Assert.EndsWith("C:" & vbTab & "QUIT" & vbCrLf & Environment.NewLine & "Enterキーでプログラム終了" & Environment.NewLine, Poll())
         Program.pass = "wrong"
         Deliver("09:05:00", "A001", 2)
         Assert.Contains("unexpected or error response (PASS)", Poll())
